@@ -23,11 +23,12 @@ Module ZUGFeRD
         ' All later number and date text, CSV amounts included, is parsed and formatted as de-DE.
         ' Example: "1.234,56" reads as 1234.56.
         System.Globalization.CultureInfo.CurrentCulture = New System.Globalization.CultureInfo("de-DE", False)
-        Dim result As ParserResult(Of Options) = New Parser(Function([with] As ParserSettings) [with].AutoHelp = False And
-                                                                                                [with].AutoVersion = False And
-                                                                                                [with].EnableDashDash = True And
-                                                                                                [with].ParsingCulture.UseUserOverride = True And
-                                                                                                [with].CaseSensitive = False).ParseArguments(Of Options)(args)
+        Dim result As ParserResult(Of Options) = New Parser(Sub([with] As ParserSettings)
+                                                                [with].AutoHelp = False
+                                                                [with].AutoVersion = False
+                                                                [with].EnableDashDash = True
+                                                                [with].CaseSensitive = False
+                                                            End Sub).ParseArguments(Of Options)(args)
         ' Run and HandleParseError only set RetCode and ErrorMessage. The exit code is derived
         ' from them afterwards.
         result.WithParsed(AddressOf Run).WithNotParsed(AddressOf HandleParseError)
@@ -64,7 +65,7 @@ Module ZUGFeRD
         Dim ZFVersion As String = opts.ZFVersion.ElementAtOrDefault(0)
         Dim ZFFormat As String = opts.ZFFormat.ElementAtOrDefault(0)
         If (ParseArgs(opts.CSVDatei.ElementAtOrDefault(0), opts.XMLDatei.ElementAtOrDefault(0), ZFProfile, ZFVersion, ZFFormat, opts.RechPDFDatei.ElementAtOrDefault(0), opts.BestPDFDatei.ElementAtOrDefault(0), opts.LOGPfad.ElementAtOrDefault(0))) Then
-            ConvertToXML(opts.CSVDatei.ElementAtOrDefault(0), opts.XMLDatei.ElementAtOrDefault(0), opts.ZFProfile.ElementAtOrDefault(0), opts.ZFVersion.ElementAtOrDefault(0), opts.ZFFormat.ElementAtOrDefault(0), opts.RechPDFDatei.ElementAtOrDefault(0), opts.BestPDFDatei.ElementAtOrDefault(0))
+            ConvertToXML(opts.CSVDatei.ElementAtOrDefault(0), opts.XMLDatei.ElementAtOrDefault(0), ZFProfile, ZFVersion, ZFFormat, opts.RechPDFDatei.ElementAtOrDefault(0), opts.BestPDFDatei.ElementAtOrDefault(0))
         End If
         Return
     End Sub
