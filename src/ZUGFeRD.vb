@@ -159,7 +159,7 @@ Module ZUGFeRD
                         Rechtyp = Words(3).ToUpper.Trim
                         If (Rechtyp <> "R") Then
                             desc.Type = InvoiceType.CreditNote
-                            If (Words(6).Trim <> String.Empty) Then
+                            If (Words.Length > 6) AndAlso (Words(6).Trim <> String.Empty) Then
                                 desc.AddInvoiceReferencedDocument(Words(6).Trim)
                             End If
                         Else
@@ -234,6 +234,8 @@ Module ZUGFeRD
                                     Case 40, 50, 60
                                         Rabatt_Total = True
                                         Rabatt_Auftrag = True
+                                    Case Else
+                                        Rabatt_Summe += Gesamtbetrag
                                 End Select
                             Case "T" 'Gesamtrabatt
                                 If (PosNr = 9999) Then
@@ -363,7 +365,7 @@ Module ZUGFeRD
                         desc.DuePayableAmount = GetDecimal(Words(8))
                         ' Once any discount row exists, the line total is the first-pass sum of
                         ' ordinary rows. Each discount kind becomes its own allowance, and its
-                        ' rate decides category E (zero) or S.
+                        ' rate decides category E (zero) or S. The allowance total is their sum.
                         If (Rabatt_Total) Then
                             desc.LineTotalAmount = Rabatt_Summe
                             If (Rabatt_in_Position And (Rabatt_Total_Abzug <> 0.0)) Then
@@ -371,7 +373,7 @@ Module ZUGFeRD
                                 desc.AddTradeAllowanceCharge(True, Rabatt_Summe, CurrencyCodes.EUR, Rabatt_Total_Abzug, Rabatt_Total_Kommentar.Trim, TaxTypes.VAT, IIf(Rabatt_Total_Steuer = 0.0, TaxCategoryCodes.E, TaxCategoryCodes.S), Rabatt_Total_Steuer)
                             End If
                             If (Rabatt_Auftrag And (Rabatt_Auftrag_Abzug <> 0.0)) Then
-                                desc.AllowanceTotalAmount = Rabatt_Auftrag_Abzug
+                                desc.AllowanceTotalAmount = Rabatt_Total_Abzug + Rabatt_Auftrag_Abzug
                                 desc.AddTradeAllowanceCharge(True, Rabatt_Summe, CurrencyCodes.EUR, Rabatt_Auftrag_Abzug, Rabatt_Auftrag_Kommentar.Trim, TaxTypes.VAT, IIf(Rabatt_Auftrag_Steuer = 0.0, TaxCategoryCodes.E, TaxCategoryCodes.S), Rabatt_Auftrag_Steuer)
                             End If
                         Else

@@ -38,10 +38,12 @@ Public Class JobTests
         Assert.Equal(guideline, If(x...<cbc:CustomizationID>.Value, x.Descendants.Single(Function(e) e.Name.LocalName = "GuidelineSpecifiedDocumentContextParameter").Value))
     End Sub
 
-    <Fact>
-    Public Sub Credit_note_references_the_credited_invoice()
+    <Theory>
+    <InlineData("KOPF|GS-2026-0042|20261205|G|A-4711||RE-2026-0815", "RE-2026-0815")>
+    <InlineData("KOPF|GS-2026-0042|20261205|G|A-4711|", Nothing)>
+    Public Sub Credit_note_references_the_credited_invoice_if_named(kopf As String, credited As String)
         Dim run = New ProgramRun().WriteCsv("rechnung.csv",
-            "KOPF|GS-2026-0042|20261205|G|A-4711||RE-2026-0815",
+            kopf,
             "POSITION|Q|1|0986494524|Bremsbelagsatz vorne|0|1|76,50|1|76,50|19,00||0",
             "POSITION|E|2||Kulanz|0|1|10,00|1|10,00|19,00||0",
             "SUMMEN|76,50|0,00|0,00|66,50|12,64|79,14|0,00|79,14").Start("-c", "rechnung.csv", "-x", "rechnung.xml")
@@ -49,7 +51,7 @@ Public Class JobTests
         Assert.Equal(0, run.ExitCode)
         Dim x = run.Xml
         Assert.Equal("381", x...<rsm:ExchangedDocument>.<ram:TypeCode>.Value)
-        Assert.Equal("RE-2026-0815", x...<ram:InvoiceReferencedDocument>.<ram:IssuerAssignedID>.Value)
+        Assert.Equal(credited, x...<ram:InvoiceReferencedDocument>.<ram:IssuerAssignedID>.Value)
         ' On a credit note a positive "E" row is the discount.
         Assert.Single(x...<ram:IncludedSupplyChainTradeLineItem>)
         Assert.Equal("10.00", x...<ram:ApplicableHeaderTradeSettlement>.<ram:SpecifiedTradeAllowanceCharge>.<ram:ActualAmount>.Value)

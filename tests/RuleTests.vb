@@ -24,20 +24,22 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub SA_and_T_9999_rows_become_document_allowances()
+    Public Sub SA_10_to_60_and_T_9999_rows_become_document_allowances_other_SA_rows_lines()
         Dim x = Converted(
-            "STEUER|92,00|19,00|",
+            "STEUER|96,00|19,00|",
             "POSITION|P|1||Arbeit|1|1|10,00|10|100,00|19,00||0",
             "POSITION|SA|10||Auftragsrabatt|0|1|-5,00|1|-5,00|19,00||0",
             "POSITION|SA|40||Sonderrabatt|0|1|-2,00|1|-2,00|19,00||0",
+            "POSITION|SA|70||Zuschlag|0|1|4,00|1|4,00|19,00||0",
             "POSITION|T|9999||Gesamtrabatt|0|1|-1,00|1|-1,00|19,00||0",
-            "SUMMEN|100,00|0,00|0,00|92,00|17,48|109,48|0,00|109,48")
+            "SUMMEN|104,00|0,00|0,00|96,00|18,24|114,24|0,00|114,24")
 
-        Assert.Equal({"Arbeit"}, ProgramRun.Values(x...<ram:SpecifiedTradeProduct>.<ram:Name>))
+        Assert.Equal({"Arbeit", "Zuschlag"}, ProgramRun.Values(x...<ram:SpecifiedTradeProduct>.<ram:Name>))
         Dim allowances = x...<ram:ApplicableHeaderTradeSettlement>.<ram:SpecifiedTradeAllowanceCharge>
         Assert.Equal({"5.00", "3.00"}, ProgramRun.Values(allowances.<ram:ActualAmount>))
         Assert.Equal({"Auftragsrabatt", "Sonderrabatt Gesamtrabatt"}, ProgramRun.Values(allowances.<ram:Reason>))
-        Assert.Equal("100.00", x...<ram:SpecifiedTradeSettlementHeaderMonetarySummation>.<ram:LineTotalAmount>.Value)
+        Dim totals = x...<ram:SpecifiedTradeSettlementHeaderMonetarySummation>
+        Assert.Equal({"104.00", "8.00"}, {totals.<ram:LineTotalAmount>.Value, totals.<ram:AllowanceTotalAmount>.Value})
     End Sub
 
     <Fact>
