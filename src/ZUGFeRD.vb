@@ -100,9 +100,9 @@ Module ZUGFeRD
             Dim Rabatt_Auftrag_Abzug As Decimal = 0
             Dim Rabatt_Auftrag_Steuer As Decimal = 0
             Dim Rabatt_Auftrag_Kommentar As String = ""
-            Dim Kleinmaterialsteuer_gesetzt As Boolean = False
+            Dim Steuerfrei_gesetzt As Boolean = False
             Dim Kleinmaterial_Steuer As Decimal = 0
-            Dim Kleinmaterial_Summe As Decimal = 0
+            Dim Steuerfrei_Summe As Decimal = 0
             Dim KMStandEnde As String = ""
             Dim PosNr As Int32
             Dim Satzart As String = ""
@@ -129,8 +129,8 @@ Module ZUGFeRD
             Rabatt_Auftrag_Abzug = 0.0
             Rabatt_Auftrag_Steuer = 0.0
             Rabatt_Auftrag_Kommentar = ""
-            Kleinmaterialsteuer_gesetzt = False
-            Kleinmaterial_Summe = 0.0
+            Steuerfrei_gesetzt = False
+            Steuerfrei_Summe = 0.0
 
             ' CR is dropped so CRLF files split on LF alone, and RemoveEmptyEntries skips blank
             ' lines.
@@ -409,8 +409,8 @@ Module ZUGFeRD
                             TaxType = "ohne UST"
                             tax = 0.0
                             ' An exempt tax entry now exists, so the closing step must not add a
-                            ' second one for Kleinmaterial_Summe.
-                            Kleinmaterialsteuer_gesetzt = True
+                            ' second one for Steuerfrei_Summe.
+                            Steuerfrei_gesetzt = True
                         Else
                             ' In field 3, "E" marks an exempt rate even with a percentage present,
                             ' and "F" adds the old-parts tax note.
@@ -418,7 +418,7 @@ Module ZUGFeRD
                                 CategoryCode = TaxCategoryCodes.E
                                 TaxType = "ohne UST"
                                 tax = 0.0
-                                Kleinmaterialsteuer_gesetzt = True
+                                Steuerfrei_gesetzt = True
                             ElseIf (Words(3).Trim = "F") Then
                                 CategoryCode = TaxCategoryCodes.S
                                 ' The tax is rounded to cents, half away from zero. Example: 19%
@@ -552,10 +552,10 @@ Module ZUGFeRD
                                 Select Case PosNr
                                     Case 10, 20, 30
                                         Positions_OK = False
-                                        ' The signed amount goes into Kleinmaterial_Summe before
+                                        ' The signed amount goes into Steuerfrei_Summe before
                                         ' the sign is flipped. Only the deduction totals get the
                                         ' absolute value.
-                                        Kleinmaterial_Summe += Gesamtbetrag
+                                        Steuerfrei_Summe += Gesamtbetrag
                                         If (Gesamtbetrag < 0.0) Then
                                             Gesamtbetrag *= -1
                                         End If
@@ -564,7 +564,7 @@ Module ZUGFeRD
                                         Rabatt_Total_Kommentar &= Words(4).Trim & " "
                                     Case 40, 50, 60
                                         Positions_OK = False
-                                        Kleinmaterial_Summe += Gesamtbetrag
+                                        Steuerfrei_Summe += Gesamtbetrag
                                         If (Gesamtbetrag < 0.0) Then
                                             Gesamtbetrag *= -1
                                         End If
@@ -579,7 +579,7 @@ Module ZUGFeRD
                             Case "T" 'Gesamtrabatt
                                 If (PosNr = 9999) Then
                                     Positions_OK = False
-                                    Kleinmaterial_Summe += Gesamtbetrag
+                                    Steuerfrei_Summe += Gesamtbetrag
                                     If (Gesamtbetrag < 0.0) Then
                                         Gesamtbetrag *= -1
                                     End If
@@ -610,7 +610,7 @@ Module ZUGFeRD
                                     Komponente.TaxPercent = Fahrzeug_Steuer
                                 Else
                                     Komponente.TaxCategoryCode = TaxCategoryCodes.E
-                                    Kleinmaterial_Summe += Gesamtbetrag
+                                    Steuerfrei_Summe += Gesamtbetrag
                                 End If
                             Else
                                 Komponente.TaxCategoryCode = TaxCategoryCodes.S
@@ -676,11 +676,11 @@ Module ZUGFeRD
             ' there was no SUMMEN row.
             If ((desc.Taxes Is Nothing OrElse desc.Taxes.Count = 0)) Then
                 desc.AddApplicableTradeTax(desc.TaxBasisAmount, Decimal.Zero, Decimal.Zero, TaxTypes.VAT, TaxCategoryCodes.E, Nothing, Nothing, "ohne UST")
-                Kleinmaterialsteuer_gesetzt = True
+                Steuerfrei_gesetzt = True
             End If
             ' Exempt line amounts without an exempt tax entry of their own get one here.
-            If (Not (Kleinmaterialsteuer_gesetzt)) And (Kleinmaterial_Summe <> 0.0) Then
-                desc.AddApplicableTradeTax(Kleinmaterial_Summe, Decimal.Zero, Decimal.Zero, TaxTypes.VAT, TaxCategoryCodes.E, Nothing, Nothing, "ohne UST")
+            If (Not (Steuerfrei_gesetzt)) And (Steuerfrei_Summe <> 0.0) Then
+                desc.AddApplicableTradeTax(Steuerfrei_Summe, Decimal.Zero, Decimal.Zero, TaxTypes.VAT, TaxCategoryCodes.E, Nothing, Nothing, "ohne UST")
             End If
 
             desc.IsTest = False
