@@ -72,8 +72,7 @@ Module ZUGFeRD
 
     Private Sub ConvertToXML(ByVal CSVDatei As String, ByVal XMLDatei As String, ByVal ZFProfile As String, ByVal ZFVersionSw As String, ByVal ZFormatSw As String, ByVal RechPDFFile As String, ByVal BestPDFFile As String)
         Try
-            ' On .NET Framework this is the system ANSI code page, so the CSV must be in that
-            ' encoding.
+            ' On .NET this is UTF-8, so the CSV must be in that encoding.
             Dim Encoding As Encoding = Encoding.Default
             ' ParseArgs has accepted only profiles starting with b, c or x, and this letter picks
             ' the profile before saving.
