@@ -1,5 +1,5 @@
 ''' <summary>
-''' The discount, tax and argument rules that the jobs rest on.
+''' The discount, tax and argument rules that the conversion rests on.
 ''' </summary>
 Public Class RuleTests
     Private Shared Function Converted(ParamArray rows As String()) As XDocument

@@ -1,7 +1,7 @@
 ''' <summary>
-''' One test a job of the program, each a start of the built program on the user's own files.
+''' What the program does, one test each: a start of the built program on the user's own files.
 ''' </summary>
-Public Class JobTests
+Public Class ProgramTests
     Private Shared Function Converted(ParamArray args As String()) As ProgramRun
         Return New ProgramRun().WriteCsv("rechnung.csv", ProgramRun.Sample).Start({"-c", "rechnung.csv", "-x", "rechnung.xml"}.Concat(args).ToArray)
     End Function
